@@ -55,8 +55,7 @@ Public Class HTTPHeader
     End Sub
 
     ''' <summary>
-    ''' Any exception below is swallowed, leaving the fields at whatever was set before it was
-    ''' thrown.
+    ''' Any exception below is passed on to the caller.
     ''' </summary>
     Sub New(ByVal HTTPRequest As String)
         Try
@@ -100,9 +99,8 @@ Public Class HTTPHeader
                     Else
                     End If
                 End If
-                ' This compares the character count of the trimmed body, not its byte count,
-                ' against the declared length.
-                If StringData.Length >= totallength Then
+                ' This compares the body's byte count against the declared length.
+                If Data.Length >= totallength Then
                     Completed = True
                 Else
                     ' IsValidJson returns "0" for parsed JSON, "1" for bracketed text that fails
@@ -122,9 +120,8 @@ Public Class HTTPHeader
                 Data = encoding.GetBytes(HTTPRequest.Substring(headerLength + 4))
                 StringData = System.Text.Encoding.UTF8.GetString(Data)
                 Method = HTTPRequest.Split(vbCr)(0)
-                ' This keeps text from the first "{"; if there is none, IndexOf gives -1 and
-                ' Substring throws.
-                If StringData.Contains("HTTP/1.1") Then
+                ' This keeps text from the first "{", if there is one.
+                If StringData.Contains("HTTP/1.1") AndAlso StringData.Contains("{") Then
                     StringData = StringData.Substring(StringData.IndexOf("{"))
                 End If
 
@@ -136,9 +133,6 @@ Public Class HTTPHeader
 
                     If isjson = "0" Then
                         Completed = True
-
-                        ' Method becomes "0", so no invoice action is read below.
-                        Method = 0
                     Else
                         Method = isjson
                     End If
@@ -146,7 +140,7 @@ Public Class HTTPHeader
 
             End If
 
-            If StringData.Contains("HTTP/1.1") Then
+            If StringData.Contains("HTTP/1.1") AndAlso StringData.Contains("{") Then
                 StringData = StringData.Substring(StringData.IndexOf("{"))
             End If
 
@@ -160,6 +154,7 @@ Public Class HTTPHeader
                 m_StrHTTPField(HTTPHeaderField.Action) = Method.Substring(Method.IndexOf("invoices/") + 9).Split(" ")(0)
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -167,9 +162,9 @@ Public Class HTTPHeader
         Dim HTTPRequest As String = encoding.GetString(ByteHTTPRequest)
         Try
             Dim strHeader As String
-            ' At 1460 characters or more, the whole request is parsed as header and Data is left
+            ' Without a blank line, the whole request is parsed as header and Data is left
             ' unchanged.
-            If HTTPRequest.Length < 1460 Then
+            If HTTPRequest.Contains(vbCrLf & vbCrLf) Then
                 Dim headerLength As Integer = HTTPRequest.IndexOf(vbCrLf & vbCrLf)
                 strHeader = HTTPRequest.Substring(0, headerLength)
                 Data = encoding.GetBytes(HTTPRequest.Substring(headerLength + 4))
@@ -186,9 +181,9 @@ Public Class HTTPHeader
     Private Sub HTTPHeaderParse(ByVal Header As String)
 
         For Each HeaderField As HTTPHeaderField In [Enum].GetValues(GetType(HTTPHeaderField))
-            ' Action becomes "\naction: ". The leading LF keeps the request line from matching,
-            ' and exactly one space must follow the colon.
-            Dim hf As String = vbLf & HeaderField.ToString.ToLower.Replace("_"c, "-"c) & ": "
+            ' Action becomes "\naction:". The leading LF keeps the request line from matching;
+            ' spaces after the colon are trimmed from the value.
+            Dim hf As String = vbLf & HeaderField.ToString.ToLower.Replace("_"c, "-"c) & ":"
             Dim hfIndex As Integer = Header.ToLower.IndexOf(hf)
             If hfIndex = -1 Then
                 m_StrHTTPField(HeaderField) = ""

@@ -42,10 +42,11 @@ Public Class HTTPHeaderTests
     End Sub
 
     <Theory>
-    <InlineData(1023, RequestLine, "approve")>
-    <InlineData(1024, "0", "")>
-    Public Sub BodyWithoutLengthIsJudgedFrom1024Bytes(ByVal size As Integer, ByVal method As String, ByVal action As String)
-        Dim body As String = "{""note"":""" & New String("x"c, size - 11) & """}"
+    <InlineData(1023, False, RequestLine, "approve")>
+    <InlineData(1024, False, "-1", "")>
+    <InlineData(1024, True, RequestLine, "approve")>
+    Public Sub BodyWithoutLengthIsJudgedFrom1024Bytes(ByVal size As Integer, ByVal json As Boolean, ByVal method As String, ByVal action As String)
+        Dim body As String = If(json, "{""note"":""" & New String("x"c, size - 11) & """}", New String("x"c, size))
         Dim header As New HTTPHeader(Request("", body))
 
         Assert.Equal(size, header.Data.Length)
@@ -54,19 +55,20 @@ Public Class HTTPHeaderTests
     End Sub
 
     <Fact>
-    Public Sub LongBytesAreReadWholeAsHeader()
-        Dim header As New HTTPHeader(System.Text.Encoding.UTF8.GetBytes(Request("Cookie: s=1" & vbCrLf, New String("x"c, 1460))))
+    Public Sub LongBytesSplitOffTheirBody()
+        Dim body As String = New String("x"c, 1460)
+        Dim header As New HTTPHeader(System.Text.Encoding.UTF8.GetBytes(Request("Cookie: s=1" & vbCrLf, body)))
 
         Assert.Equal("s=1", header.HTTPField(HTTPHeaderField.Cookie))
-        Assert.Equal(44096, header.Data.Length)
+        Assert.Equal(System.Text.Encoding.UTF8.GetBytes(body), header.Data)
     End Sub
 
     <Fact>
-    Public Sub RequestWithoutBlankLineLeavesFieldsUnset()
+    Public Sub RequestWithoutBlankLineThrowsAsTextAndIsAllHeaderAsBytes()
         Dim text As String = RequestLine & vbCrLf & "Host: billing.test"
 
-        Assert.Null(New HTTPHeader(text).HTTPField(HTTPHeaderField.Host))
-        Assert.Null(New HTTPHeader(System.Text.Encoding.UTF8.GetBytes(text)).HTTPField(HTTPHeaderField.Host))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() New HTTPHeader(text))
+        Assert.Equal("billing.test", New HTTPHeader(System.Text.Encoding.UTF8.GetBytes(text)).HTTPField(HTTPHeaderField.Host))
     End Sub
 
 End Class
