@@ -65,12 +65,11 @@ Public Class HTTPHeader
             Dim Completed As Boolean = False
             Dim indexofLastHearder As Integer
             Dim totallength As Integer
-            Dim line As String = HTTPRequest.ToString()
             ' Splitting on CR alone leaves each later line starting with LF. The first line
             ' containing the text wins.
-            For i = 0 To line.Split(vbCr).Length - 1
-                If line.Split(vbCr)(i).ToLower().Contains("Content-Length".ToLower()) Then
-                    Dim lengthLine As String = line.Split(vbCr)(i)
+            For i = 0 To HTTPRequest.Split(vbCr).Length - 1
+                If HTTPRequest.Split(vbCr)(i).ToLower().Contains("content-length") Then
+                    Dim lengthLine As String = HTTPRequest.Split(vbCr)(i)
                     ' The trimmed value is converted implicitly to Integer; a non-numeric value
                     ' throws and ends parsing.
                     totallength = lengthLine.Substring(lengthLine.IndexOf(":") + 1).Trim()
