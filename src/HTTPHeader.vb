@@ -213,7 +213,7 @@ Public Class HTTPHeader
         ' A non-zero Integer converts to True.
         If flag Then
             Try
-                Dim obj As Newtonsoft.Json.Linq.JToken = Newtonsoft.Json.Linq.JToken.Parse(strInput)
+                Newtonsoft.Json.Linq.JToken.Parse(strInput)
                 Return "0"
             Catch ex As Newtonsoft.Json.JsonReaderException
                 Console.WriteLine(ex.Message)
